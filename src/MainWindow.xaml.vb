@@ -99,7 +99,7 @@ Partial Public Class MainWindow
                 ' Takes the drive letter from the entry's "(X:)" suffix. For example, "Data (C:)"
                 ' has length 9, so Substring(6, 2) gives "C:". Waiting on the process lets Refresh
                 ' see the new lock state.
-                Shell("manage-bde -lock " & cbDrives.Text.Substring(cbDrives.Text.Length - 3, 2), AppWinStyle.Hide, True)
+                Interaction.Shell("manage-bde -lock " & cbDrives.Text.Substring(cbDrives.Text.Length - 3, 2), AppWinStyle.Hide, True)
                 Refresh()
             Else : Msg("Error", "You have not selected any drive!", 65529)
             End If
@@ -109,7 +109,7 @@ Partial Public Class MainWindow
     Public Sub LockAll() Handles bLockAll.Click
         If cbDrives.Items.Count <> 0 Then
             For Each Drive As String In cbDrives.Items
-                Shell("manage-bde -lock " & Drive.Substring(Drive.Length - 3, 2), AppWinStyle.Hide, True)
+                Interaction.Shell("manage-bde -lock " & Drive.Substring(Drive.Length - 3, 2), AppWinStyle.Hide, True)
                 Refresh()
             Next
         Else : Msg("Error", "There are no drives to lock!", 65529)
