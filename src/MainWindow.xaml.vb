@@ -148,7 +148,8 @@ Partial Public Class MainWindow
         Same(True)
     End Sub
     Public Sub Password()
-        Same()
+        ' Queued, so that pbBinding has written the new password into the row before Same copies it.
+        Dispatcher.BeginInvoke(New Action(Sub() Same()))
     End Sub
     Public Sub Password_KeyUp(ByVal sender As Object, ByVal e As Input.KeyEventArgs)
         If e.Key = Input.Key.Return Then Unlock()
