@@ -27,7 +27,9 @@ Partial Public Class MainWindow
         cbDrives.Dispatcher.Invoke(New Action(Sub() cbDrives.Items.Clear()))
 
         For Each Volume As ManagementBaseObject In New ManagementClass(String.Format("{0}:Win32_EncryptableVolume", ClassPath)).GetInstances
-            ' DriveLetter looks like "C:"; removing the colon leaves "C" for DriveInfo.
+            ' DriveLetter looks like "C:"; removing the colon leaves "C" for DriveInfo. A volume without
+            ' one, such as a hidden system or recovery partition, can be neither listed nor locked here.
+            If Volume.Item("DriveLetter") Is Nothing Then Continue For
             Dim VolumeLabel As New DriveInfo(Volume.Item("DriveLetter").ToString.Remove(1, 1))
             Dim ProtectionStatus As New ManagementObject(ClassPath, String.Format("Win32_EncryptableVolume.DeviceID='{0}'", Volume.Item("DeviceID")), Nothing)
             ' LockStatus 1 means locked. Those volumes go to the unlock list. Other volumes are
