@@ -1,4 +1,3 @@
-Imports BLDU.Main
 Imports System.Windows
 Imports System.Windows.Controls
 Partial Public Class About
