@@ -7,12 +7,12 @@ Imports System.Windows.Media.Imaging
 Partial Public Class MainWindow
     Public Declare Auto Function TaskDialog Lib "comctl32" (ByVal HandleToWindow As IntPtr, ByVal Instance As IntPtr, ByVal WindowTitle As String, ByVal Heading As String, ByVal Content As String, ByVal Buttons As Integer, ByVal DialogIcon As Integer, ByRef PushedButton As Integer) As Integer
 #Region "Variables"
-    Private ClassPath As String = "root\CIMV2\Security\MicrosoftVolumeEncryption"
+    Private NamespacePath As String = "root\CIMV2\Security\MicrosoftVolumeEncryption"
     Private WithEvents GetDrivesWorker As New BackgroundWorker
 #End Region
 #Region "Functions"
     Public Function Unlock(ByVal DeviceID As String, ByVal Password As String) As Boolean
-        Dim Volume As New ManagementObject(ClassPath, String.Format("Win32_EncryptableVolume.DeviceID='{0}'", DeviceID), Nothing)
+        Dim Volume As New ManagementObject(NamespacePath, String.Format("Win32_EncryptableVolume.DeviceID='{0}'", DeviceID), Nothing)
         Dim Parameters As ManagementBaseObject = Volume.GetMethodParameters("UnlockWithPassPhrase")
         Parameters("PassPhrase") = Password
         ' Any nonzero ReturnValue falls through, and the function returns its default, False.
@@ -26,12 +26,12 @@ Partial Public Class MainWindow
         lvDrives.Dispatcher.Invoke(New Action(Sub() lvDrives.Items.Clear()))
         cbDrives.Dispatcher.Invoke(New Action(Sub() cbDrives.Items.Clear()))
 
-        For Each Volume As ManagementBaseObject In New ManagementClass(String.Format("{0}:Win32_EncryptableVolume", ClassPath)).GetInstances
+        For Each Volume As ManagementBaseObject In New ManagementClass(String.Format("{0}:Win32_EncryptableVolume", NamespacePath)).GetInstances
             ' DriveLetter looks like "C:"; removing the colon leaves "C" for DriveInfo. A volume without
             ' one, such as a hidden system or recovery partition, can be neither listed nor locked here.
             If Volume.Item("DriveLetter") Is Nothing Then Continue For
             Dim VolumeLabel As New DriveInfo(Volume.Item("DriveLetter").ToString.Remove(1, 1))
-            Dim ProtectionStatus As New ManagementObject(ClassPath, String.Format("Win32_EncryptableVolume.DeviceID='{0}'", Volume.Item("DeviceID")), Nothing)
+            Dim ProtectionStatus As New ManagementObject(NamespacePath, String.Format("Win32_EncryptableVolume.DeviceID='{0}'", Volume.Item("DeviceID")), Nothing)
             ' LockStatus 1 means locked. Those volumes go to the unlock list. Other volumes are
             ' offered for locking only if protection is on (ProtectionStatus 1).
             Select Case ProtectionStatus.InvokeMethod("GetLockStatus", Nothing, Nothing)("LockStatus")
