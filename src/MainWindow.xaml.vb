@@ -30,20 +30,20 @@ Partial Public Class MainWindow
             ' DriveLetter looks like "C:"; removing the colon leaves "C" for DriveInfo. A volume without
             ' one, such as a hidden system or recovery partition, can be neither listed nor locked here.
             If Volume.Item("DriveLetter") Is Nothing Then Continue For
-            Dim VolumeLabel As New DriveInfo(Volume.Item("DriveLetter").ToString.Remove(1, 1))
-            Dim ProtectionStatus As New ManagementObject(NamespacePath, String.Format("Win32_EncryptableVolume.DeviceID='{0}'", Volume.Item("DeviceID")), Nothing)
+            Dim Drive As New DriveInfo(Volume.Item("DriveLetter").ToString.Remove(1, 1))
+            Dim VolumeObject As New ManagementObject(NamespacePath, String.Format("Win32_EncryptableVolume.DeviceID='{0}'", Volume.Item("DeviceID")), Nothing)
             ' LockStatus 1 means locked. Those volumes go to the unlock list. Other volumes are
             ' offered for locking only if protection is on (ProtectionStatus 1).
-            Select Case ProtectionStatus.InvokeMethod("GetLockStatus", Nothing, Nothing)("LockStatus")
+            Select Case VolumeObject.InvokeMethod("GetLockStatus", Nothing, Nothing)("LockStatus")
                 Case 1
                     lvDrives.Dispatcher.Invoke(New Action(Sub()
-                                                              lvDrives.Items.Add(New lvBinding With {.Icon = New BitmapImage(New Uri(If(VolumeLabel.DriveType = DriveType.Fixed, "fix.png", "rem.png"), UriKind.Relative)), .Name = Volume.Item("DriveLetter"), .Type = VolumeLabel.DriveType.ToString, .PWEnabled = True, .ID = Volume.Item("DeviceID")})
+                                                              lvDrives.Items.Add(New lvBinding With {.Icon = New BitmapImage(New Uri(If(Drive.DriveType = DriveType.Fixed, "fix.png", "rem.png"), UriKind.Relative)), .Name = Volume.Item("DriveLetter"), .Type = Drive.DriveType.ToString, .PWEnabled = True, .ID = Volume.Item("DeviceID")})
                                                           End Sub))
                 Case Else
-                    Select Case ProtectionStatus.InvokeMethod("GetProtectionStatus", Nothing, Nothing)("ProtectionStatus")
+                    Select Case VolumeObject.InvokeMethod("GetProtectionStatus", Nothing, Nothing)("ProtectionStatus")
                         ' Name looks like "C:\"; Remove(2, 1) gives "C:", which the lock code
                         ' later reads back from the last three characters.
-                        Case 1 : cbDrives.Dispatcher.Invoke(New Action(Sub() cbDrives.Items.Add(String.Format("{0} ({1})", VolumeLabel.VolumeLabel, VolumeLabel.Name.Remove(2, 1)))))
+                        Case 1 : cbDrives.Dispatcher.Invoke(New Action(Sub() cbDrives.Items.Add(String.Format("{0} ({1})", Drive.VolumeLabel, Drive.Name.Remove(2, 1)))))
                     End Select
             End Select
         Next
@@ -80,8 +80,7 @@ Partial Public Class MainWindow
                 For Each Drive As lvBinding In lvDrives.Items
                     If Drive.Password <> "" Then
                         If Unlock(Drive.ID, Drive.Password) = True Then
-                            Dim VolumeLabel As New DriveInfo(Drive.Name.Remove(1, 1))
-                            Succ &= String.Format("{0} ({1})", VolumeLabel.VolumeLabel, Drive.Name) & vbNewLine
+                            Succ &= String.Format("{0} ({1})", New DriveInfo(Drive.Name.Remove(1, 1)).VolumeLabel, Drive.Name) & vbNewLine
                         Else : Fail &= Drive.Name & Space(2)
                         End If
                     End If
